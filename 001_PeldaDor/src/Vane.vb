@@ -492,10 +492,11 @@ Public Class Vane
 
                     Try
                         ReDim B(7)
-                        ' An all-zero 0x286 frame is sent, then the loop waits up to about 550 ms
-                        ' (11 × 50 ms) for a serial number.
-                        canlibCLSNET.canlib.canWrite(CanHandle, &H286, B, 8, canlibCLSNET.canlib.canMSG_STD)
+                        ' An all-zero 0x286 frame is sent every 50 ms, up to about 550 ms (11 × 50 ms),
+                        ' until a serial number arrives, so a reply that comes before the receive
+                        ' thread listens is asked for again.
                         For i As Int32 = 0 To 10
+                            canlibCLSNET.canlib.canWrite(CanHandle, &H286, B, 8, canlibCLSNET.canlib.canMSG_STD)
                             Thread.Sleep(50)
                             If C_Serial > 0 Then Exit For
                         Next

@@ -76,6 +76,7 @@ Public Class ProjectSettings
             ProjectKey.SetValue("VaneType", VaneType.Text)
             ProjectKey.SetValue("Comment", Comment.Text)
             ProjectKey.SetValue("LogFilePath", LogFolder.Text)
+            ProjectKey.SetValue("LogFileName", Filename.Text)
             ProjectKey.Close()
         End If
     End Sub

@@ -17,6 +17,27 @@ Public Module Util
 	End Function
 
 	''' <summary>
+	''' Returns a value held within two other numbers
+	''' </summary>
+	''' <param name="Min">Minimum boundary</param>
+	''' <param name="Value">Value to hold</param>
+	''' <param name="Max">Maximum boundary</param>
+	''' <returns>Min when Value is below it, Max when Value is above it, else Value</returns>
+	Public Function Limit(Min, Value, Max)
+		Limit = If(Value < Min, Min, If(Value > Max, Max, Value))
+	End Function
+
+	''' <summary>
+	''' Returns a number as text with a fixed number of decimals
+	''' </summary>
+	''' <param name="Value">Number to show</param>
+	''' <param name="Decimals">Number of decimals, one when none is given</param>
+	''' <returns>String</returns>
+	Public Function StringValue(Value, Optional Decimals = 1) As String
+		StringValue = CDbl(Value).ToString("F" & Decimals)
+	End Function
+
+	''' <summary>
 	''' Generates and runs an Action (Delegate Sub with not parameters) on a New Thread
 	''' </summary>
 	''' <param name="Priority">The ThreadPriority of the new Thread</param>
@@ -132,6 +153,7 @@ Public Module Util
 		''' defined type, or Object 
 		''' </typeparam>
 		Public Class CircularList(Of T)
+			Implements IEnumerator(Of T)
 			Protected items As T()
 			Protected idx As Int32
 			Protected loaded As Boolean
@@ -244,23 +266,28 @@ Public Module Util
 			''' <summary>
 			''' A property that can be used to enumerate the current item, starting at the 0 index
 			''' </summary>
-			Public ReadOnly Property Current As T
+			Public ReadOnly Property Current As T Implements IEnumerator(Of T).Current
 				Get
 					' Before the first MoveNext, enumIdx is -1, which RangeCheck rejects.
 					Return Item(enumIdx)
 				End Get
 			End Property
+			Private ReadOnly Property CurrentObject As Object Implements IEnumerator.Current
+				Get
+					Return Current
+				End Get
+			End Property
 			''' <summary>
 			''' Stub for compatibility with IEnumerator
 			''' </summary>
-			Public Sub Dispose()
+			Public Sub Dispose() Implements IDisposable.Dispose
 
 			End Sub
 			''' <summary>
 			''' A function that can be used to enumerate through the items in conjunction with a while loop
 			''' </summary>
 			''' <returns>True if there are more items to enumerate through, or returns False if not</returns>
-			Public Function MoveNext() As Boolean
+			Public Function MoveNext() As Boolean Implements IEnumerator.MoveNext
 				Dim res As Boolean
 				enumIdx += 1
 				' Enumeration runs in array order from slot 0, not from the oldest sample. It
@@ -274,7 +301,7 @@ Public Module Util
 			''' <summary>
 			''' A procedure that sets the value used to enumerate the list to -1 so it can enumerate through the items
 			''' </summary>
-			Public Sub Reset()
+			Public Sub Reset() Implements IEnumerator.Reset
 				enumIdx = -1
 			End Sub
 		End Class
