@@ -501,21 +501,22 @@ Public Class Vane
                             If C_Serial > 0 Then Exit For
                         Next
                         TestConnection = False
+                        ' With TestConnection now False, the receive thread ends on its own. It
+                        ' has ended before Connected is set, so that it never runs beside the live
+                        ' receive thread, and before the channel is closed.
+                        Do
+                            Thread.Sleep(5)
+                        Loop While ReceiveThread.IsAlive
+                        Try
+                            ReceiveThread.Join()
+                        Catch ex As Exception
+                        End Try
                         ' A specific serial must match. With VaneUnit 0, any unit that has sent
                         ' 0x1A5 with a nonzero init counter is accepted.
                         If (C_Serial > 0 AndAlso C_Serial = VaneUnit) OrElse (VaneUnit = 0 AndAlso C_InitCounter > 0) Then
                             Connected = True
                             Exit Do
                         Else
-                            ' With TestConnection now False, the receive thread ends on its own.
-                            ' The channel is closed only after it has ended.
-                            Do
-                                Thread.Sleep(5)
-                            Loop While ReceiveThread.IsAlive
-                            Try
-                                ReceiveThread.Join()
-                            Catch ex As Exception
-                            End Try
                             canlibCLSNET.canlib.canBusOff(CanHandle)
                             canlibCLSNET.canlib.canClose(CanHandle)
                         End If
@@ -526,8 +527,8 @@ Public Class Vane
             Loop
             If Connected Then
                 NextLogFile()
-                ' The test receive thread keeps running until Connected is set. Fresh receive and
-                ' send threads are started for the live connection.
+                ' The test receive thread has ended. Fresh receive and send threads are started for
+                ' the live connection.
                 ReceiveThread = New Threading.Thread(AddressOf Receive)
                 SendThread = New Threading.Thread(AddressOf Send)
                 ReceiveThread.Start()
@@ -622,12 +623,13 @@ Public Class Vane
                     If Not Connected AndAlso Not TestConnection Then Exit Do
                     CanErr = canlibCLSNET.canlib.canStatus.canERR_NOMSG
                     CanErr = canlibCLSNET.canlib.canRead(vHandle, vId, vMsg, vDlc, vFlags, vTime)
-                    ' Frames with flag bit 32 set are ignored and do not restart the 1000 ms
-                    ' silence timer.
+                    ' Frames with flag bit 32 set are ignored. Only the unit's 0x185, sent every
+                    ' 100 ms, restarts the 1000 ms silence timer, since the frames that this
+                    ' program's other handles write on the channel arrive here too.
                     If CanErr = canlibCLSNET.canlib.canStatus.canOK AndAlso ((vFlags And 32) = 0) Then
-                        T.Restart()
                         Select Case vId
                             Case &H185
+                                T.Restart()
                                 C_SystemState = BitConverter.ToUInt16(vMsg, 0)
                                 C_AlarmBits = BitConverter.ToUInt16(vMsg, 2)
                                 C_NewestSample = BitConverter.ToUInt16(vMsg, 4)

@@ -24,6 +24,9 @@ Public Class GetZeroForm
         Label1.Text = "Prepare unit for zero check"
 
         OK_Button.Enabled = True
+        ' CancelButton gave Cancel_Button the result Cancel. Mono closes a modal dialog as soon as a
+        ' button sets its DialogResult, before Click runs, so Cancel_Button_Click sets it itself.
+        Cancel_Button.DialogResult = DialogResult.None
     End Sub
 
     Private Sub OK_Button_Click(sender As Object, e As EventArgs) Handles OK_Button.Click
@@ -143,9 +146,12 @@ Public Class GetZeroForm
     End Sub
 
     Private Sub Cancel_Button_Click(sender As Object, e As EventArgs) Handles Cancel_Button.Click
-        ' OK enabled means no run is active, so the button's own Cancel result closes the dialog.
+        ' OK enabled means no run is active, so the result Cancel closes the dialog.
         ' During a run, the result None keeps the dialog open.
-        If OK_Button.Enabled Then Exit Sub
+        If OK_Button.Enabled Then
+            Me.DialogResult = System.Windows.Forms.DialogResult.Cancel
+            Exit Sub
+        End If
         StopZero = True
         OK_Button.Enabled = True
         Me.DialogResult = System.Windows.Forms.DialogResult.None

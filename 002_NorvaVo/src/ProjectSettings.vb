@@ -41,7 +41,9 @@ Public Class ProjectSettings
             End If
 
             Call WriteRegistry()
-            Me.Close()
+            ' OK sets the result itself: Mono closes a modal dialog as soon as a button sets its
+            ' DialogResult, before Click runs, so the button has none.
+            Me.DialogResult = Windows.Forms.DialogResult.OK
         End If
     End Sub
 

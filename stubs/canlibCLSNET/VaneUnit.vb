@@ -66,7 +66,7 @@ Public Class VaneUnit
                     If SamplingRate = 0 Then LastSample = Now
                     While SamplingRate > 0 AndAlso Now - LastSample >= SamplingRate
                         LastSample += SamplingRate
-                        TakeSample()
+                        TakeSample((Now - LastSample) / 1000)
                     End While
                     If Now - LastReport >= 100 Then
                         LastReport = Now
@@ -107,11 +107,12 @@ Public Class VaneUnit
         Return ClockBase + ClockTimer.Elapsed.TotalSeconds
     End Function
 
-    Private Shared Sub TakeSample()
+    ''' <param name="Late">Seconds since the sample was due.</param>
+    Private Shared Sub TakeSample(ByVal Late As Double)
         Newest = If(Newest >= BufferSize, 1US, CUShort(Newest + 1))
         If Held(Newest) AndAlso Newest = LastRequested Then Alarms = Alarms Or 8US
         Held(Newest) = True
-        SampleTime(Newest) = Clock()
+        SampleTime(Newest) = Clock() - Late
         SampleAngle(Newest) = AngleTenths()
         SampleRaw(Newest) = RawForce()
     End Sub
