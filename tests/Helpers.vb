@@ -123,6 +123,7 @@ Friend Module Ui
         Dim Text As String = BoxType.GetField("msgbox_text", Flags).GetValue(Box)
         Dim Buttons() As Button = BoxType.GetField("buttons", Flags).GetValue(Box)
         Box.Invoke(Sub() Buttons(Button).PerformClick())
+        WaitFor(Function() Not Run(Function() Application.OpenForms.Cast(Of Form)().Contains(Box)))
         Return Text
     End Function
 End Module

@@ -76,7 +76,7 @@ Public Class VaneTests
         Connected()
         Vane.ClearAllSamples()
         Assert.True(Vane.StartWith(1200, 50), "StartWith")
-        Assert.True(WaitFor(Function() Vane.SampleCount >= 20), "count " & Vane.SampleCount & " errors " & Vane.Errors & " conn " & Vane.VaneUnitConnected & " rate " & Vane.SamplingRate & " angle " & Vane.CurrentAngle)
+        Assert.True(WaitFor(Function() Vane.SampleCount >= 20), "count " & Vane.SampleCount & " errors " & Vane.Errors & " conn " & Vane.VaneUnitConnected & " rate " & Vane.SamplingRate & " angle " & Vane.CurrentAngle & ProbeStress.Dump())
         Vane.StopAll()
         Dim Previous As PeldaDor.Vane.TorqueSample = Vane(1)
         Assert.True(Previous.Used)

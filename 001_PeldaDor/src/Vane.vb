@@ -764,8 +764,9 @@ Public Class Vane
                         CI_LoadSampleNr = LastSampleNr + 1
                         If CI_LoadSampleNr > C_BufferSize Then CI_LoadSampleNr = 1
                     End If
+                    ' The timer starts when a number is first requested, not at each repeat.
+                    If CI_LoadSampleNr <> LoadSampleNrM Then LoadSampleTimer = DateTime.Now
                     LoadSampleNrM = CI_LoadSampleNr
-                    LoadSampleTimer = DateTime.Now
                 Else
                     LoadSampleNrM = 0
                 End If
