@@ -75,8 +75,8 @@ Public Class VaneTests
     Public Sub SamplesArriveInOrderWithTheUnitsClock()
         Connected()
         Vane.ClearAllSamples()
-        Assert.True(Vane.StartWith(1200, 50), "StartWith")
-        Assert.True(WaitFor(Function() Vane.SampleCount >= 20), "count " & Vane.SampleCount & " errors " & Vane.Errors & " conn " & Vane.VaneUnitConnected & " rate " & Vane.SamplingRate & " angle " & Vane.CurrentAngle & ProbeStress.Dump())
+        Assert.True(Vane.StartWith(1200, 50))
+        Assert.True(WaitFor(Function() Vane.SampleCount >= 20))
         Vane.StopAll()
         Dim Previous As PeldaDor.Vane.TorqueSample = Vane(1)
         Assert.True(Previous.Used)
@@ -84,9 +84,7 @@ Public Class VaneTests
         Assert.InRange(Previous.Time, DateTime.Now.AddSeconds(-30), DateTime.Now)
         For n As Integer = 2 To 20
             Dim S As PeldaDor.Vane.TorqueSample = Vane(n)
-            Assert.True(S.Time > Previous.Time, n & ": " & S.Time.ToString("HH:mm:ss.fff") & " after " & Previous.Time.ToString("HH:mm:ss.fff"))
-            Assert.True(S.Angle >= Previous.Angle, n & ": " & S.Angle & " after " & Previous.Angle)
-            Assert.True(S.RawForce >= 5400, n & ": " & S.RawForce)
+            Assert.True(S.Time > Previous.Time AndAlso S.Angle >= Previous.Angle AndAlso S.RawForce >= 5400)
             Previous = S
         Next
         Assert.InRange(Vane.BufferDelay.TotalSeconds, -1, 5)
@@ -142,6 +140,7 @@ Public Class VaneTests
         Assert.StartsWith("02317" & vbTab & Vane(1).Time.ToString("dd-MM-yyyy HH:mm:ss.fff"), Lines(0))
         Using RK As RegistryKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Garveno Equipment\PeldaDor")
             Assert.Equal(Folder & "\", RK.GetValue("LogFilePath"))
+            Assert.Equal("2317", RK.GetValue("Serial").ToString())
             Assert.Equal("600", RK.GetValue("AngleV").ToString())
             Assert.Equal("50", RK.GetValue("SamplingRate").ToString())
         End Using
