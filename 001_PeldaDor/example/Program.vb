@@ -22,7 +22,7 @@ Module Program
         If V.SetLog(LogFolder) Then
             Console.WriteLine("Logging to " & LogFolder)
         Else
-            Console.WriteLine("Log folder refused: '" & LogFolder & "'; going on without one")
+            Console.WriteLine("Log folder refused: '" & LogFolder & "'; going on without setting one")
         End If
 
         V.ClearAllSamples()

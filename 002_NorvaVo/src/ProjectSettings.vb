@@ -11,7 +11,7 @@ Public Class ProjectSettings
             VaneType.Text = "" OrElse LogFolder.Text = "") OrElse Filename.Text = "" Then
             MsgBox("Not all required fields are filled in." & vbNewLine &
                    "Please check and try again.", vbExclamation, VaneForm.Text)
-            ' This keeps the dialog open despite the OK button's own DialogResult.
+            ' This keeps the dialog open.
             Me.DialogResult = Windows.Forms.DialogResult.None
 
         ElseIf (VaneForm.Vane.VaneUnitConnected = False) AndAlso (System.Diagnostics.Debugger.IsAttached() = False) Then
