@@ -9,7 +9,6 @@ Public Class VaneUnit
     Private Const BufferSize As UInt16 = 1000
     Private Shared ReadOnly Lock As New Object
     Private Shared Started As Boolean
-    Private Shared _Powered As Boolean = True
 
     ''' <summary>The unit's serial number; a 0x286 frame with a nonzero serial changes it.</summary>
     Public Shared Property Serial As UInt16 = 2317
@@ -35,14 +34,7 @@ Public Class VaneUnit
     Private Shared ReadOnly SampleRaw(BufferSize) As UInt16
 
     ''' <summary>Off, the unit sends nothing and ignores what it is sent; on, it goes on as it was.</summary>
-    Public Shared Property Powered As Boolean
-        Get
-            Return _Powered
-        End Get
-        Set(value As Boolean)
-            _Powered = value
-        End Set
-    End Property
+    Public Shared Property Powered As Boolean = True
 
     Friend Shared Sub PlugIn()
         SyncLock Lock
@@ -61,7 +53,7 @@ Public Class VaneUnit
             Dim Now As Double = Watch.Elapsed.TotalMilliseconds
             Dim Frames As New List(Of KeyValuePair(Of Integer, Byte()))
             SyncLock Lock
-                If _Powered Then
+                If Powered Then
                     Angle += AngleV * (Now - LastTick) / 60000.0
                     If SamplingRate = 0 Then LastSample = Now
                     While SamplingRate > 0 AndAlso Now - LastSample >= SamplingRate
@@ -121,7 +113,7 @@ Public Class VaneUnit
     Friend Shared Sub Receive(ByVal Id As Integer, ByVal Msg As Byte())
         Dim Frames As New List(Of KeyValuePair(Of Integer, Byte()))
         SyncLock Lock
-            If Not _Powered Then Exit Sub
+            If Not Powered Then Exit Sub
             Dim W0 As UInt16 = BitConverter.ToUInt16(Msg, 0), W1 As UInt16 = BitConverter.ToUInt16(Msg, 2)
             Dim W2 As UInt16 = BitConverter.ToUInt16(Msg, 4), W3 As UInt16 = BitConverter.ToUInt16(Msg, 6)
             Select Case Id
