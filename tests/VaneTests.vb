@@ -16,6 +16,12 @@ Public Class VaneTests
         Assert.Equal(0US, Vane.VaneUnit)
         Assert.True(Vane.Connect(Serial))
         Assert.Equal(Serial, Vane.VaneUnit)
+        ' The sampling rate carries over to the unit last seen, after a disconnect too.
+        Assert.True(Vane.SetSamplingRate(50))
+        Vane.Disconnect()
+        Assert.True(WaitFor(Function() Vane.PlcVersion = 0))
+        Assert.True(Vane.Connect(Serial))
+        Assert.Equal(50, Vane.SamplingRate)
         Vane.Disconnect()
         Assert.False(Vane.VaneUnitConnected)
         Assert.Equal(2, Vane.Errors And 2)
@@ -54,6 +60,21 @@ Public Class VaneTests
         Assert.True(Vane.SetAngularVelocity(-1200))
         Assert.True(WaitFor(Function() Vane.CurrentAngle < -50))
         Assert.True(Vane.StopAll())
+        ' Disconnect stops the motor even right after another frame, as the unit's 0x285 shows.
+        Assert.True(Vane.SetAngularVelocity(1200))
+        Assert.True(WaitFor(Function() Vane.CurrentAngleV = 1200))
+        Vane.SetAngularVelocity(1200)
+        Vane.Disconnect()
+        Dim H As Integer = canlib.canOpenChannel(0, 0)
+        canlib.canBusOn(H)
+        Dim Id, Dlc, Flags As Integer, Msg(7) As Byte, Time As Long
+        Assert.True(WaitFor(Function()
+                                Do While canlib.canRead(H, Id, Msg, Dlc, Flags, Time) = canlib.canStatus.canOK
+                                    If Id = &H285 AndAlso BitConverter.ToInt16(Msg, 4) = 0 Then Return True
+                                Loop
+                                Return False
+                            End Function, 2))
+        canlib.canClose(H)
     End Sub
 
     <Fact>

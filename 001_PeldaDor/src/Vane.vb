@@ -265,12 +265,15 @@ Public Class Vane
     End Function
 
     Public Function ClearAllSamples() As Boolean
-        ' Index 0 is never filled, and ReceiveSample grows the array again as needed.
-        ReDim Samples(0)
-        NrSamples = 0
-        ' 65535 marks that no sample is requested.
-        CI_LoadSampleNr = 65535
-        LastSampleNr = 0
+        ' Index 0 is never filled, and ReceiveSample grows the array again as needed. The lock
+        ' keeps ReceiveSample from storing a sample while the array is emptied.
+        SyncLock ReceiveLock
+            ReDim Samples(0)
+            NrSamples = 0
+            ' 65535 marks that no sample is requested.
+            CI_LoadSampleNr = 65535
+            LastSampleNr = 0
+        End SyncLock
         If Connected Then Send186h()
         PlcBufferOverflow = False
         Return True
@@ -414,9 +417,10 @@ Public Class Vane
             SyncLock ConnectLock
 
                 ReadRegistry()
-                ' When the requested unit is not the one last seen, stored samples, speed and
-                ' sampling rate are reset so settings carry over only to the same unit.
-                If C_Serial <> VaneUnit OrElse C_Serial = 0 Then
+                ' When the requested unit is not the one last seen, whose serial ReadRegistry put in
+                ' ReConnectTo, stored samples, speed and sampling rate are reset so settings carry
+                ' over only to the same unit.
+                If ReConnectTo <> VaneUnit OrElse ReConnectTo = 0 Then
                     ClearAllSamples()
                     CI_AngleV = 0
                     CI_SamplingRate = 0
@@ -547,6 +551,10 @@ Public Class Vane
 
     Public Sub Disconnect()
         StopAll()
+        ' A stop that Send186h deferred goes out from the Send thread before the connection ends.
+        Do While Send186Again AndAlso Connected
+            Thread.Sleep(10)
+        Loop
 
         Connected = False
         ReConnectTo = -1
