@@ -48,13 +48,14 @@ Public Class GetZeroForm
                            Do
                                Thread.Sleep(SampleDelay)
                                ' A reading of exactly 0 aborts the run. The Catch below shows the
-                               ' message and sets Cancel.
-                               If VaneForm.Vane.CurrentRawForce = 0 Then
+                               ' message and sets Cancel. The reading checked is the one added.
+                               Dim RawForce As Double = VaneForm.Vane.CurrentRawForce
+                               If RawForce = 0 Then
                                    Throw New Exception("Unable to perform zero check" & vbCrLf &
                                                        "Raw value out of range")
                                End If
 
-                               RawValues.Add(VaneForm.Vane.CurrentRawForce)
+                               RawValues.Add(RawForce)
                                Dim SampleCount As Integer = RawValues.Count
                                Dim ElapsedMilliseconds As Double = (DateTime.Now - TimeToStart).TotalMilliseconds
                                ' BeginInvoke keeps sampling from waiting on the UI. SampleCount

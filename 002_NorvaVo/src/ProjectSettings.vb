@@ -35,6 +35,7 @@ Public Class ProjectSettings
                 Dim zf As New GetZeroForm
                 If zf.ShowDialog = Windows.Forms.DialogResult.Cancel Then
                     Me.DialogResult = Windows.Forms.DialogResult.None
+                    zf.Dispose()
                     Exit Sub
                 End If
                 zf.Dispose()

@@ -98,6 +98,7 @@ Public Class Rotation
     ''' </summary>
     Public Sub Reset()
         _Offset = _CurrentValue
+        Me.Invalidate()
     End Sub
 
     Public Event Clicked(sender As Object, e As EventArgs)
@@ -131,6 +132,8 @@ Public Class Rotation
         Dim PenMiddle As Drawing.Pen = New Drawing.Pen(Me.ForeColor, _BorderWidth)
         e.Graphics.DrawLine(PenMiddle, 0, CenterGauge.Y, Size, CenterGauge.Y)
         e.Graphics.DrawLine(PenMiddle, CenterGauge.X, 0, CenterGauge.X, Size)
+        PenOut.Dispose()
+        PenMiddle.Dispose()
     End Sub
 
     Private Sub PlaceLine(e As System.Windows.Forms.PaintEventArgs)
@@ -145,6 +148,7 @@ Public Class Rotation
         ' The needle length equals the radius. With Size 60 and angle 90, it ends at (60,30).
         e.Graphics.DrawLine(PenNeedle, CenterGauge.X, CenterGauge.Y, _
                 CSng(CenterGauge.X + CenterGauge.X * Math.Cos(RadAngle)), CSng(CenterGauge.Y + CenterGauge.Y * Math.Sin(RadAngle)))
+        PenNeedle.Dispose()
     End Sub
 
     Private Sub Rotation_Paint(sender As Object, e As PaintEventArgs) Handles Me.Paint

@@ -469,6 +469,8 @@ Public Module Util
 		''' Adds a Key-Value pair at a specific Index
 		''' </summary>
 		Public Sub AddAt(Index As Integer, Key As TKey, Item As TValue)
+			' An Index past the key list throws before anything is added, as Insert would after.
+			If Not _Sorted AndAlso (Index < -1 OrElse Index > _KeyCollection.Count) Then Throw New ArgumentOutOfRangeException("Index")
 			' A replaced key loses its old position and is placed again like a new key. Without
 			' replacement, MyBase.Add throws on a duplicate.
 			If _ReplaceDuplicateKeys AndAlso ContainsKey(Key) Then Remove(Key)
