@@ -67,7 +67,7 @@ Public Class Vane
     Private Shared ConnectLock As New Object
     Private Shared ReceiveLock As New Object
     Private Shared Connecting As Boolean = False
-    Private Shared ConnectLock2 As New Object
+    Private Shared ConnectingLock As New Object
     Private LoadSampleNrM As Int32
     Private LoadSampleTimer As DateTime
     Private Send186Again As Boolean = False
@@ -270,8 +270,8 @@ Public Class Vane
         SyncLock ReceiveLock
             ReDim Samples(0)
             NrSamples = 0
-            ' 65535 marks that no sample is requested.
-            CI_LoadSampleNr = 65535
+            ' UInt16.MaxValue (65535) marks that no sample is requested.
+            CI_LoadSampleNr = UInt16.MaxValue
             LastSampleNr = 0
         End SyncLock
         If Connected Then Send186h()
@@ -409,7 +409,7 @@ Public Class Vane
         Try
             ' Only one Connect may run at a time. A second call returns False at once instead of
             ' waiting.
-            SyncLock ConnectLock2
+            SyncLock ConnectingLock
                 If Connecting Then Return False
                 Connecting = True
             End SyncLock
@@ -458,7 +458,7 @@ Public Class Vane
     Private Function ConnectUnit(ByVal VaneUnit As UInt16) As Boolean
         Try
             Dim vStatus As canlibCLSNET.canlib.canStatus
-            Dim vNumChan As Object = 0
+            Dim vChannelName As Object = 0
             Dim B() As Byte = {0, 0, 0, 0, 0, 0, 0, 0}
             Connected = False
             ' A previous CleanUp must finish before a new connection starts, because it closes the
@@ -476,7 +476,7 @@ Public Class Vane
             ' the channel list.
             Do
                 Channel += 1
-                Dim K As Integer = canlibCLSNET.canlib.canGetChannelData(Channel, canlibCLSNET.canlib.canCHANNELDATA_CHANNEL_NAME, vNumChan)
+                Dim K As Integer = canlibCLSNET.canlib.canGetChannelData(Channel, canlibCLSNET.canlib.canCHANNELDATA_CHANNEL_NAME, vChannelName)
                 If K Then Exit Do
                 Try
                     CanHandle = canlibCLSNET.canlib.canOpenChannel(Channel, 0)
@@ -613,15 +613,15 @@ Public Class Vane
         Thread.CurrentThread.Priority = ThreadPriority.Highest
         vHandle = canlibCLSNET.canlib.canOpenChannel(Channel, 0)
         canlibCLSNET.canlib.canBusOn(vHandle)
-        Dim CWHe As New CanlibWaitEvent(vHandle)
-        Dim MWHa() As Threading.WaitHandle = {CWHe}
+        Dim WaitEvent As New CanlibWaitEvent(vHandle)
+        Dim WaitHandles() As Threading.WaitHandle = {WaitEvent}
         Dim T As New Stopwatch
         T.Start()
         Do
 
             ' This waits up to 500 ms for the driver event, then drains every queued frame until
             ' canRead stops returning canOK.
-            If WaitHandle.WaitAny(MWHa, 500, False) = 0 Then
+            If WaitHandle.WaitAny(WaitHandles, 500, False) = 0 Then
                 Dim vId As Int32 = 0
                 Dim vMsg(7) As Byte
                 Dim vDlc As Int32 = 0
@@ -735,10 +735,10 @@ Public Class Vane
         Samples(i).RawForce = C_SampleRawForce
         ' The unit sends seconds since 1970 plus milliseconds. SetTime sends local time, so the
         ' result is read as local time too.
-        Dim fi As DateTime = CDate("01-01-1970")
-        fi = fi.AddSeconds(C_SampleTime)
-        fi = fi.AddMilliseconds(C_SampleMs)
-        Samples(i).Time = fi
+        Dim Time As DateTime = CDate("01-01-1970")
+        Time = Time.AddSeconds(C_SampleTime)
+        Time = Time.AddMilliseconds(C_SampleMs)
+        Samples(i).Time = Time
         NrSamples = i
         Dim F As New IO.FileInfo(LogFile)
         ' The 50 bytes leave room for one more line, so a file stays near LogFileLimit.
