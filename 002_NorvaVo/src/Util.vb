@@ -308,7 +308,7 @@ Public Module Util
 
 	End Class
 	Public Class OnDelayTimer
-		Dim x As New Stopwatch
+		Dim Watch As New Stopwatch
 		''' <summary>
 		''' The default preset is 500 ms.
 		''' </summary>
@@ -316,7 +316,7 @@ Public Module Util
 		Public Sub New()
 			' The stopwatch runs from construction, so Input reads True and IsTimeUp turns True
 			' after the preset even if UpdateInput is never called.
-			x.Start()
+			Watch.Start()
 		End Sub
 		Public Property PresetTime As Int32
 			Get
@@ -329,7 +329,7 @@ Public Module Util
 		Public Property Input As Boolean
 			Get
 				' Input is not stored; it reports whether the stopwatch is running.
-				Return x.IsRunning
+				Return Watch.IsRunning
 			End Get
 			Set(value As Boolean)
 				UpdateInput(value)
@@ -337,7 +337,7 @@ Public Module Util
 		End Property
 		Public ReadOnly Property ElapsedTime As Int32
 			Get
-				Return x.ElapsedMilliseconds
+				Return Watch.ElapsedMilliseconds
 			End Get
 		End Property
 		''' <summary>
@@ -349,7 +349,7 @@ Public Module Util
 		''' </summary>
 		''' <returns>Boolean</returns>
 		Public Function IsTimeUp() As Boolean
-			Return (x.ElapsedMilliseconds >= _PT)
+			Return (Watch.ElapsedMilliseconds >= _PT)
 		End Function
 		''' <summary>
 		''' Returns the output state, which is based upon if the Preset 
@@ -377,9 +377,9 @@ Public Module Util
 				' Start does nothing on a running stopwatch, so time keeps accumulating while
 				' Input stays True. Reset zeroes it, so the output drops as soon as Input goes
 				' False. With a preset of 500, holding True for 600 ms returns True.
-				x.Start()
+				Watch.Start()
 			Else
-				x.Reset()
+				Watch.Reset()
 			End If
 			Return IsTimeUp()
 		End Function
@@ -400,7 +400,7 @@ Public Module Util
 		''' </summary>
 		Public Sub Restart()
 			' Restart leaves the stopwatch running, so Input reads True afterward.
-			x.Restart()
+			Watch.Restart()
 		End Sub
 	End Class
 
