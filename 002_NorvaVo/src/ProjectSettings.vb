@@ -51,7 +51,7 @@ Public Class ProjectSettings
     ''' <summary>
     ''' This also runs after Cancel, so entries are remembered even when no test starts.
     ''' </summary>
-    Private Sub kill() Handles MyBase.FormClosed
+    Private Sub ProjectSettings_FormClosed() Handles MyBase.FormClosed
         WriteRegistry()
     End Sub
 
