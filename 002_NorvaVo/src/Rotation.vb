@@ -48,16 +48,16 @@ Public Class Rotation
         End Set
     End Property
 
-    Private _CurrentValue As Double = 0
+    Private _Angle As Double = 0
     <System.ComponentModel.Category("_")>
     Public Property Angle As Double
         Get
-            Return _CurrentValue
+            Return _Angle
         End Get
         Set(value As Double)
             ' An unchanged angle skips the repaint.
-            If value.Equals(_CurrentValue) Then Exit Property
-            _CurrentValue = value
+            If value.Equals(_Angle) Then Exit Property
+            _Angle = value
             Me.Invalidate()
         End Set
     End Property
@@ -97,7 +97,7 @@ Public Class Rotation
     ''' needle is drawn at 45.
     ''' </summary>
     Public Sub Reset()
-        _Offset = _CurrentValue
+        _Offset = _Angle
         Me.Invalidate()
     End Sub
 
@@ -143,7 +143,7 @@ Public Class Rotation
 
         ' Subtracting 90 turns angle 0 to point up. Screen y grows downward, so positive angles
         ' turn clockwise. With angle 90 and offset 0, RadAngle is 0 and the needle points right.
-        Dim RadAngle As Double = (_CurrentValue - 90 - _Offset) * Math.PI / 180.0F
+        Dim RadAngle As Double = (_Angle - 90 - _Offset) * Math.PI / 180.0F
         Dim PenNeedle As Drawing.Pen = New Drawing.Pen(_VaneColor, _VaneWidth)
         ' The needle length equals the radius. With Size 60 and angle 90, it ends at (60,30).
         e.Graphics.DrawLine(PenNeedle, CenterGauge.X, CenterGauge.Y, _
