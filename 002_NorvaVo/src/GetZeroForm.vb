@@ -40,7 +40,6 @@ Public Class GetZeroForm
             Util.RunThread(ThreadPriority.Normal,
                    Sub()
                        Try
-                           Dim Form = Me
                            Dim TimeToStart = DateTime.Now
                            Dim RawValues As New List(Of Double)
                            Dim RequiredSamples As Integer = 10
@@ -67,10 +66,10 @@ Public Class GetZeroForm
                                           ' Progress follows whichever is behind, time or samples.
                                           ' For example, at 400 ms with 3 of 10 samples, Min(400,
                                           ' 1500*3/10=450) gives 400.
-                                          Form.ProgressBar1.Value =
-                                                Limit(Form.ProgressBar1.Minimum,
-                                                      Math.Min(ElapsedMilliseconds, Form.ProgressBar1.Maximum * SampleCount / RequiredSamples),
-                                                      Form.ProgressBar1.Maximum)
+                                          ProgressBar1.Value =
+                                                Limit(ProgressBar1.Minimum,
+                                                      Math.Min(ElapsedMilliseconds, ProgressBar1.Maximum * SampleCount / RequiredSamples),
+                                                      ProgressBar1.Maximum)
                                       Catch ex As Exception
                                       End Try
                                   End Sub)
@@ -94,7 +93,7 @@ Public Class GetZeroForm
                                    ' Calibrated(Average) runs while ZeroOffset is 0; the new
                                    ' offset is assigned only afterwards.
                                    VaneForm.ZeroOffset = 0
-                                   Form.Label1.Text = "Done. Zero offset = " &
+                                   Label1.Text = "Done. Zero offset = " &
                                    StringValue(Average) & "  (" & StringValue(VaneForm.Calibrated(Average), 3) &
                                    " Nm)"
                                    VaneForm.ZeroOffset = Average
